@@ -427,8 +427,8 @@ Public Class Grid
             ' and bottom edges are always drawn black.
             p = New Pen(myGrid.mGridLinesColor)
             '' Lignes De grille
-            If (myGrid.GridLines And GridLinesType.Horizontal) > 0 Then g.DrawLine(p, Pos.X, Pos.Y, Pos.X + Delta.X, Pos.Y)
-            If (myGrid.GridLines And GridLinesType.Vertical) > 0 Then g.DrawLine(p, Pos.X, Pos.Y, Pos.X, Pos.Y + Delta.Y)
+            If (myGrid.GridLines And GridLinesType.Row) > 0 Then g.DrawLine(p, Pos.X, Pos.Y, Pos.X + Delta.X, Pos.Y)
+            If (myGrid.GridLines And GridLinesType.Col) > 0 Then g.DrawLine(p, Pos.X, Pos.Y, Pos.X, Pos.Y + Delta.Y)
 
             p.Color = Color.Black
             '' Bordure Noires pour rien
@@ -688,6 +688,29 @@ Public Class Grid
 
 #Region "Windows Form Designer generated code"
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+        ' Sous Mono, un conteneur rend le focus à son controle actif, meme caché (TEdit).
+        SetStyle(ControlStyles.ContainerControl, False)
+        mColsList = New ColListType
+        mRowsList = New ArrayList
+        mDefaultStyle = New CellStyle
+        mDefaultCell = New CellString(mDefaultStyle, Me)
+        mAutoRedraw = True
+        mFixedForeColor = SystemColors.ControlText
+        mFixedBackColor = SystemColors.Control
+        mSelectedForeColor = SystemColors.HighlightText
+        mSelectedBackColor = SystemColors.Highlight
+        mGridLinesColor = Color.Gray
+        mShowScrollBar = ScrollBarType.Both
+        ' Aucune ligne ni colonne : les listes sont vides.
+        mColsCount = -1
+        mRowsCount = -1
+        mFixedColsCount = -1
+        mFixedRowsCount = -1
+    End Sub
+
     Public Event CellDoubleClick(ByVal Row As Integer, ByVal Col As Integer, ByVal Header As HeaderInfo)
     Public Event CellChanged(ByVal Row As Integer, ByVal Col As Integer)
     Public Event CellRowColChange(ByVal LastRow As Integer, ByVal LastCol As Integer)
@@ -884,8 +907,8 @@ Public Class Grid
         ' Verification de la position de la cellule active
         If mCurrentPos.X > mFixedColsCount + mColsCount Then mCurrentPos.X = mFixedColsCount + mColsCount
         If mCurrentPos.Y > mFixedRowsCount + mRowsCount Then mCurrentPos.Y = mFixedRowsCount + mRowsCount
-        If mCurrentPos.X < 0 Then mCurrentPos.X = mFixedColsCount + 1
-        If mCurrentPos.Y < 0 Then mCurrentPos.Y = mFixedRowsCount + 1
+        If mCurrentPos.X <= mFixedColsCount Then mCurrentPos.X = mFixedColsCount + 1
+        If mCurrentPos.Y <= mFixedRowsCount Then mCurrentPos.Y = mFixedRowsCount + 1
         Shunt = False
         DimAscenceurs()
         pRedraw()
@@ -1489,29 +1512,29 @@ Public Class Grid
                         ' Sorting starts at index FixedRowsCount, the first non-fixed row, so
                         ' fixed rows stay on top. For example, one fixed row and RowsCount 10 sort
                         ' rows 1 to 9.
-                        mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareStrNumDesc(ColIndex))
+                        mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareStrNumDesc(ColIndex))
                     Else
-                        mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareStrNumAsc(ColIndex))
+                        mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareStrNumAsc(ColIndex))
                     End If
                 Else
                     If Desc Then
-                        mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareDesc(ColIndex))
+                        mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareDesc(ColIndex))
                     Else
-                        mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareAsc(ColIndex))
+                        mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareAsc(ColIndex))
                     End If
                 End If
             Case ColValueType.Numeric
                 If Desc Then
-                    mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareNumericDesc(ColIndex))
+                    mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareNumericDesc(ColIndex))
                 Else
-                    mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareNumericAsc(ColIndex))
+                    mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareNumericAsc(ColIndex))
                 End If
 
             Case ColValueType.Date
                 If Desc Then
-                    mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareDateDesc(ColIndex))
+                    mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareDateDesc(ColIndex))
                 Else
-                    mRowsList.Sort(Me.FixedRowsCount, Me.mRowsCount, New RowType.RowCompareDateAsc(ColIndex))
+                    mRowsList.Sort(Me.FixedRowsCount, Me.RowsCount - Me.FixedRowsCount, New RowType.RowCompareDateAsc(ColIndex))
                 End If
 
         End Select
@@ -1616,7 +1639,7 @@ Public Class Grid
         End If
     End Sub
 
-    Private Sub ZensavexGrid_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TEdit.DoubleClick
+    Private Sub ZensavexGrid_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TEdit.DoubleClick, MyBase.DoubleClick
         Dim p As CellInfoType = DetectClick(Me.PointToClient(MousePosition))
         If p.InGrid Then
             RaiseEvent CellDoubleClick(p.Pos.Y, p.Pos.X, p.Header)
