@@ -905,8 +905,8 @@ Public Class Grid
             Next
         End If
         ' Verification de la position de la cellule active
-        If mCurrentPos.X > mFixedColsCount + mColsCount Then mCurrentPos.X = mFixedColsCount + mColsCount
-        If mCurrentPos.Y > mFixedRowsCount + mRowsCount Then mCurrentPos.Y = mFixedRowsCount + mRowsCount
+        If mCurrentPos.X > mColsCount Then mCurrentPos.X = mColsCount
+        If mCurrentPos.Y > mRowsCount Then mCurrentPos.Y = mRowsCount
         If mCurrentPos.X <= mFixedColsCount Then mCurrentPos.X = mFixedColsCount + 1
         If mCurrentPos.Y <= mFixedRowsCount Then mCurrentPos.Y = mFixedRowsCount + 1
         Shunt = False

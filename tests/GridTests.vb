@@ -207,6 +207,30 @@ Public Class GridTests
     End Sub
 
     <Fact>
+    Public Sub ShrinkingTheGridKeepsTheCurrentCellInside()
+        For Fixes = 0 To 2
+            Dim g = Grille(6, 8, Fixes, Fixes)
+            g.SelectionMode = SelectionModeType.Cell
+            g.Editable = True
+            g.CurrentCol = 5
+            g.CurrentRow = 7
+            g.ColsCount = 4
+            Assert.Equal(New Point(3, 7), New Point(g.CurrentCol, g.CurrentRow))
+            g.RowsCount = 5
+            Assert.Equal(New Point(3, 4), New Point(g.CurrentCol, g.CurrentRow))
+            Touche(g, Keys.F2)
+            Assert.True(Editeur(g).Visible)
+            Saisie(Editeur(g), ChrW(27))
+            ' Une cellule encore dans la grille ne bouge pas.
+            g.CurrentCol = 2
+            g.CurrentRow = 3
+            g.ColsCount = 3
+            g.RowsCount = 4
+            Assert.Equal(New Point(2, 3), New Point(g.CurrentCol, g.CurrentRow))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub KeysMoveTheCurrentCell()
         Dim g = Grille(Rows:=40)
         g.SelectionMode = SelectionModeType.Cell
