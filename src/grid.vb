@@ -677,6 +677,7 @@ Public Class Grid
             Dim res As New CellStyle
             res.BackColor = Me.BackColor
             res.ForeColor = Me.ForeColor
+            res.ImageAlignment = Me.ImageAlignment
             res.Font = CType(Me.Font.Clone, Font)
             res.StringFormat = CType(Me.StringFormat.Clone, StringFormat)
             If Not Me.Image Is Nothing Then res.Image = CType(Me.Image.Clone, Image)
@@ -761,7 +762,7 @@ Public Class Grid
 
 
         ' Everything drawn after this is clipped inside the 3 px bevel just drawn.
-        e.Graphics.Clip = New Region(New Rectangle(3, 3, Me.Width - 6, Me.Height - 6))
+        e.Graphics.SetClip(New Rectangle(3, 3, Me.Width - 6, Me.Height - 6))
 
         myPn.Dispose()
         '' Affiche le Contenu de la grille
@@ -1797,10 +1798,10 @@ Public Class Grid
                 e.Handled = True
             Case 27 ' Escape
                 If TEdit.Visible Then
-                    Me.TEdit.Visible = False
-                    ' The editor text is reset to the cell's, so the commit in TEdit_LostFocus
-                    ' finds nothing changed.
+                    ' The editor text is reset to the cell's before it is hidden, so the commit in
+                    ' TEdit_LostFocus finds nothing changed.
                     TEdit.Text = Cell(CurrentRow, CurrentCol).Text
+                    Me.TEdit.Visible = False
                     Me.Focus()
                 End If
                 e.Handled = True

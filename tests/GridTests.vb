@@ -288,7 +288,11 @@ Public Class GridTests
         g(2, 1).Text = "garde"
         Saisie(g, "z"c)
         Assert.Equal("z", e.Text)
+        ' Sous .NET, cacher l'editeur qui a le focus lui fait perdre le focus aussitot.
+        Dim Cache As EventHandler = Sub() If Not e.Visible Then Appel(e, "OnLostFocus", EventArgs.Empty)
+        AddHandler e.VisibleChanged, Cache
         Saisie(e, ChrW(27))
+        RemoveHandler e.VisibleChanged, Cache
         Assert.Equal("garde", g(2, 1).Text)
         ' Tab valide et passe a la cellule suivante.
         Touche(g, Keys.Back)
