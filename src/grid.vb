@@ -408,9 +408,9 @@ Public Class Grid
                 End If
             End If
 
-            ' This shifts past the 4 px outer margin. DetectClick and DetectResize subtract the
-            ' same 4 from mouse positions, so all three must change together.
-            Pos.Offset(4, 4)
+            ' This shifts past the outer margin, which DetectClick and DetectResize subtract from
+            ' mouse positions.
+            Pos.Offset(Border, Border)
             '' Dessine La couleur // de fond
             Dim p As Pen
             Dim r As New Rectangle(Pos.X, Pos.Y, Delta.X, Delta.Y)
@@ -525,7 +525,7 @@ Public Class Grid
             Dim b As New SolidBrush(mSharedStyle.BackColor)
             Dim p As New Pen(Color.White)
 
-            Pos.Offset(4, 4)
+            Pos.Offset(Border, Border)
             '' Dessine La couleur // de fond
             Dim r As New Rectangle(Pos.X, Pos.Y, Delta.X, Delta.Y)
             g.FillRectangle(b, r)
@@ -780,10 +780,10 @@ Public Class Grid
                 Dim2.X = mColsList(x).Width
                 If posFix.X > Me.Width Then Exit For
                 If mCurrentPos.X = x And mCurrentPos.Y = y Then
-                    ' The editor is placed over the current cell: 4 px margin plus 1 px inside the
+                    ' The editor is placed over the current cell: the margin plus 1 px inside the
                     ' grid line, and 2 px smaller than the cell.
-                    TEdit.Top = posFix.Y + 4 + 1
-                    TEdit.Left = posFix.X + 4 + 1
+                    TEdit.Top = posFix.Y + Border + 1
+                    TEdit.Left = posFix.X + Border + 1
                     TEdit.Width = Dim2.X - 2
                     TEdit.Height = Dim2.Y - 2
                 End If
@@ -1824,8 +1824,8 @@ Public Class Grid
     End Sub
 
     Private Function DetectResize(ByVal Souris As Point) As Point
-        Souris.X -= 4
-        Souris.Y -= 4
+        Souris.X -= Border
+        Souris.Y -= Border
         Dim pos As New Point
         ' Column borders are picked up only over the first row, and row borders only over the
         ' first column, with 4 px tolerance on either side. The result is (column, -1), (-1, row)
@@ -1918,10 +1918,10 @@ Public Class Grid
     Private Function DetectClick(ByVal Souris As Point) As CellInfoType
         Dim PosLine As Point
         Dim PosCol As Point
-        ' The 4 px margin is removed, then the visible rows and columns are walked from the scroll
+        ' The margin is removed, then the visible rows and columns are walked from the scroll
         ' positions.
-        Souris.X -= 4
-        Souris.Y -= 4
+        Souris.X -= Border
+        Souris.Y -= Border
         For y As Integer = VScrollBar.Value To mRowsCount
             PosLine.Y = CType(mRowsList(y), RowType).Height
             If PosCol.Y <= Souris.Y And Souris.Y < PosCol.Y + PosLine.Y Then  'y ligne trouvée
