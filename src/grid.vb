@@ -747,7 +747,7 @@ Public Class Grid
         ' pRedraw.
         Shunt = True
 
-        e.Graphics.DrawRectangle(myPn, New Rectangle(0, 0, CInt(Me.Width) - 1, CInt(Me.Height) - 1))
+        e.Graphics.DrawRectangle(myPn, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1))
         myPn.Color = Color.FromArgb(64, 64, 64)
         e.Graphics.DrawLine(myPN, 1, 1, Me.Width - 2, 1)
         e.Graphics.DrawLine(myPN, 1, 1, 1, Me.Height - 2)
@@ -774,7 +774,7 @@ Public Class Grid
             Dim2.Y = CType(mRowsList(y), RowType).Height
             ' A loop stops once a row or column starts past the control's edge, so one partly
             ' visible cell is still painted.
-            If posFix.Y > CInt(Me.Height) Then Exit For
+            If posFix.Y > Me.Height Then Exit For
             posFix.X = 0
             For x = HScrollBar.Value To mColsCount
                 Dim2.X = mColsList(x).Width
@@ -916,7 +916,7 @@ Public Class Grid
     End Sub
 
     Private Function NewFakeRow(ByVal RowIndex As Integer) As RowType
-        Dim r As New RowType((20), mColsCount, Me)
+        Dim r As New RowType(20, mColsCount, Me)
         Dim x As Integer
         Dim XFixCells As CellType       '' Cellule Fixe Vpar par defaut
         Dim XValFormat As New SharedString
@@ -939,7 +939,7 @@ Public Class Grid
     End Function
 
     Private Function NewRow(ByVal RowIndex As Integer) As RowType
-        Dim r As New RowType((20), mColsCount, Me)
+        Dim r As New RowType(20, mColsCount, Me)
         Dim x As Integer
         Dim XValFormat As New SharedString
         ' Rows up to mFixedRowsCount and columns up to mFixedColsCount get fixed cells. Body cells
@@ -1139,7 +1139,7 @@ Public Class Grid
     Public ReadOnly Property Col(ByVal ColIndex As Integer) As ColType
         Get
             If ColIndex >= 0 And ColIndex <= Me.mColsCount Then
-                Return CType(mColsList(ColIndex), ColType)
+                Return mColsList(ColIndex)
             Else
                 Throw New System.Exception("Col Property : Index out of Range")
             End If
