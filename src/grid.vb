@@ -32,15 +32,15 @@ Public Class Grid
     Private mGridLines As GridLinesType                            'Affichage des lignes de grille
     Friend mGridLinesColor As Color                                'Couleur des lignes de grille
     Private mShowScrollBar As ScrollBarType                        'Affichage des ascenceurs
-    Private mEditable As Boolean                                   'Affichage des ascenceurs
+    Private mEditable As Boolean                                   'Saisie autorisée dans les cellules
     Friend mSelectedColorMode As SelectedColorModeEnum             'Mode d'affichage des cellules selectionnées
     Friend mSelectedForeColor As Color                             'Couleur du texte des cellules selectionnées
     Friend mSelectedBackColor As Color                             'Couleur du fond des cellules selectionnées
     Friend mFixedForeColor As Color                                'Couleur du texte des cellules fixes
     Friend mFixedBackColor As Color                                'Couleur du fond des cellules fixes
     Private mResizableCells As Boolean                             'Redimenssionable par Drag&Drop
-    Private mRef As New mResize                                    'Variable contenant la position du curseur
-    Private Class mResize                                          'Lors du redimensionement
+    Private mRef As New ResizeInfo                                 'Variable contenant la position du curseur
+    Private Class ResizeInfo                                       'Lors du redimensionement
         Public Index, Pos As Integer
     End Class
 #End Region
@@ -442,27 +442,27 @@ Public Class Grid
         End Sub
 
         Friend Overridable Sub DrawImage(ByVal Pos As Point, ByVal Delta As Point, ByVal G As Graphics)
-            Dim PosLine As New Point
+            Dim imagePos As New Point
             With Me.mSharedStyle
                 ' Alignment flags are tested Left before Right and Top before Bottom. With neither
                 ' flag set on an axis, the image is centred. For example, a cell 50 px wide with a
                 ' 20 px image gives an offset of 15.
                 Dim AI As Integer = .ImageAlignment
                 If (AI And ImageAlignmentType.Left) > 0 Then
-                    PosLine.X = Pos.X
+                    imagePos.X = Pos.X
                 ElseIf (AI And ImageAlignmentType.Right) > 0 Then
-                    PosLine.X = Pos.X + Delta.X - .Image.Width
+                    imagePos.X = Pos.X + Delta.X - .Image.Width
                 Else
-                    PosLine.X = Pos.X + (Delta.X - .Image.Width) \ 2
+                    imagePos.X = Pos.X + (Delta.X - .Image.Width) \ 2
                 End If
                 If (AI And ImageAlignmentType.Top) > 0 Then
-                    PosLine.Y = Pos.Y
+                    imagePos.Y = Pos.Y
                 ElseIf (AI And ImageAlignmentType.Bottom) > 0 Then
-                    PosLine.Y = Pos.Y + Delta.Y - .Image.Height
+                    imagePos.Y = Pos.Y + Delta.Y - .Image.Height
                 Else
-                    PosLine.Y = Pos.Y + (Delta.Y - .Image.Height) \ 2
+                    imagePos.Y = Pos.Y + (Delta.Y - .Image.Height) \ 2
                 End If
-                G.DrawImage(.Image, PosLine)
+                G.DrawImage(.Image, imagePos)
             End With
         End Sub
     End Class
@@ -740,8 +740,8 @@ Public Class Grid
     Private Sub ZensavexGrid_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Dim x As Integer
         Dim y As Integer
-        Dim Dim2 As New Point
-        Dim posfix As Point
+        Dim cellSize As New Point
+        Dim cellPos As Point
         Dim myPn As New Pen(Color.DarkGray)
         ' Shunt stays True for the whole paint, so nothing in it can call Invalidate again through
         ' pRedraw.
@@ -749,16 +749,16 @@ Public Class Grid
 
         e.Graphics.DrawRectangle(myPn, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1))
         myPn.Color = Color.FromArgb(64, 64, 64)
-        e.Graphics.DrawLine(myPN, 1, 1, Me.Width - 2, 1)
-        e.Graphics.DrawLine(myPN, 1, 1, 1, Me.Height - 2)
-        e.Graphics.DrawLine(myPN, 2, 2, Me.Width - 2, 2)
-        e.Graphics.DrawLine(myPN, 2, 2, 2, Me.Height - 2)
+        e.Graphics.DrawLine(myPn, 1, 1, Me.Width - 2, 1)
+        e.Graphics.DrawLine(myPn, 1, 1, 1, Me.Height - 2)
+        e.Graphics.DrawLine(myPn, 2, 2, Me.Width - 2, 2)
+        e.Graphics.DrawLine(myPn, 2, 2, 2, Me.Height - 2)
 
         myPn.Color = Color.FromArgb(240, 240, 240)
-        e.Graphics.DrawLine(myPN, Me.Width - 2, 2, Me.Width - 2, Me.Height - 2)
-        e.Graphics.DrawLine(myPN, Me.Width - 2, Me.Height - 2, 2, Me.Height - 2)
-        e.Graphics.DrawLine(myPN, Me.Width - 3, 3, Me.Width - 3, Me.Height - 3)
-        e.Graphics.DrawLine(myPN, Me.Width - 3, Me.Height - 3, 3, Me.Height - 3)
+        e.Graphics.DrawLine(myPn, Me.Width - 2, 2, Me.Width - 2, Me.Height - 2)
+        e.Graphics.DrawLine(myPn, Me.Width - 2, Me.Height - 2, 2, Me.Height - 2)
+        e.Graphics.DrawLine(myPn, Me.Width - 3, 3, Me.Width - 3, Me.Height - 3)
+        e.Graphics.DrawLine(myPn, Me.Width - 3, Me.Height - 3, 3, Me.Height - 3)
 
 
         ' Everything drawn after this is clipped inside the 3 px bevel just drawn.
@@ -771,36 +771,36 @@ Public Class Grid
             ' This first pass paints the body from the scroll positions. The later passes paint
             ' fixed rows, then fixed columns, then their corner over it, so their order decides
             ' what stays on top.
-            Dim2.Y = CType(mRowsList(y), RowType).Height
+            cellSize.Y = CType(mRowsList(y), RowType).Height
             ' A loop stops once a row or column starts past the control's edge, so one partly
             ' visible cell is still painted.
-            If posFix.Y > Me.Height Then Exit For
-            posFix.X = 0
+            If cellPos.Y > Me.Height Then Exit For
+            cellPos.X = 0
             For x = HScrollBar.Value To mColsCount
-                Dim2.X = mColsList(x).Width
-                If posFix.X > Me.Width Then Exit For
+                cellSize.X = mColsList(x).Width
+                If cellPos.X > Me.Width Then Exit For
                 If mCurrentPos.X = x And mCurrentPos.Y = y Then
                     ' The editor is placed over the current cell: the margin plus 1 px inside the
                     ' grid line, and 2 px smaller than the cell.
-                    TEdit.Top = posFix.Y + Border + 1
-                    TEdit.Left = posFix.X + Border + 1
-                    TEdit.Width = Dim2.X - 2
-                    TEdit.Height = Dim2.Y - 2
+                    TEdit.Top = cellPos.Y + Border + 1
+                    TEdit.Left = cellPos.X + Border + 1
+                    TEdit.Width = cellSize.X - 2
+                    TEdit.Height = cellSize.Y - 2
                 End If
                 If (mSelectionMode = SelectionModeType.Row AndAlso mCurrentPos.Y = y) Or _
                     (mSelectionMode = SelectionModeType.Col AndAlso mCurrentPos.X = x) Or _
                     (mSelectionMode = SelectionModeType.Cell AndAlso mCurrentPos.X = x AndAlso mCurrentPos.Y = y) Then
-                    CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, posFix, Dim2, 1)
+                    CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, cellPos, cellSize, 1)
                 Else
-                    CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, posFix, Dim2)
+                    CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, cellPos, cellSize)
                 End If
                 ' This records the last column and row painted. ActiveCellScroll reads them, so
                 ' they are only as fresh as the last paint.
                 mPosMax.X = x
-                posFix.X += Dim2.X
+                cellPos.X += cellSize.X
             Next
             mPosMax.Y = y
-            posFix.Y += Dim2.Y
+            cellPos.Y += cellSize.Y
         Next
 
         '' Affiche les lignes figés
@@ -813,20 +813,20 @@ Public Class Grid
         Else
             minY = mFixedRowsCount
         End If
-        posFix.Y = 0
+        cellPos.Y = 0
         For y = 0 To minY
-            Dim2.Y = CType(mRowsList(y), RowType).Height
-            If posFix.Y > Me.Height Then Exit For
-            posFix.X = 0
+            cellSize.Y = CType(mRowsList(y), RowType).Height
+            If cellPos.Y > Me.Height Then Exit For
+            cellPos.X = 0
             For x = HScrollBar.Value To mColsCount
-                Dim2.X = mColsList(x).Width
-                If posFix.X > Me.Width Then Exit For
+                cellSize.X = mColsList(x).Width
+                If cellPos.X > Me.Width Then Exit For
                 ' Fixed rows are drawn at the top whatever the vertical scroll, covering the body
                 ' rows painted there.
-                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, posFix, Dim2)
-                posFix.X += Dim2.X
+                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, cellPos, cellSize)
+                cellPos.X += cellSize.X
             Next
-            posFix.Y += Dim2.Y
+            cellPos.Y += cellSize.Y
         Next
 
         '' Affiche les colonnes figés
@@ -835,36 +835,36 @@ Public Class Grid
         Else
             minX = mFixedColsCount
         End If
-        posFix.Y = 0
+        cellPos.Y = 0
         For y = VScrollBar.Value To mRowsCount
-            Dim2.Y = CType(mRowsList(y), RowType).Height
-            If posFix.Y > Me.Height Then Exit For
-            posFix.X = 0
+            cellSize.Y = CType(mRowsList(y), RowType).Height
+            If cellPos.Y > Me.Height Then Exit For
+            cellPos.X = 0
             For x = 0 To minX
-                Dim2.X = mColsList(x).Width
-                If posFix.X > Me.Width Then Exit For
+                cellSize.X = mColsList(x).Width
+                If cellPos.X > Me.Width Then Exit For
                 ' Fixed columns are drawn at the left over the body and follow the vertical
                 ' scroll.
-                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, posFix, Dim2)
-                posFix.X += Dim2.X
+                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, cellPos, cellSize)
+                cellPos.X += cellSize.X
             Next
-            posFix.Y += Dim2.Y
+            cellPos.Y += cellSize.Y
         Next
 
         '' Affiche les cellules figés
-        posFix.Y = 0
+        cellPos.Y = 0
         For y = 0 To minY
-            Dim2.Y = CType(mRowsList(y), RowType).Height
-            If posFix.Y > Me.Height Then Exit For
-            posFix.X = 0
+            cellSize.Y = CType(mRowsList(y), RowType).Height
+            If cellPos.Y > Me.Height Then Exit For
+            cellPos.X = 0
             For x = 0 To minX
-                Dim2.X = mColsList(x).Width
-                If posFix.X > Me.Width Then Exit For
+                cellSize.X = mColsList(x).Width
+                If cellPos.X > Me.Width Then Exit For
                 ' Cells fixed in both directions go last, so they cover both previous passes.
-                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, posFix, Dim2)
-                posFix.X += Dim2.X
+                CType(mRowsList(y), RowType).Cell(x).Paint(e.Graphics, cellPos, cellSize)
+                cellPos.X += cellSize.X
             Next
-            posFix.Y += Dim2.Y
+            cellPos.Y += cellSize.Y
         Next
         ' The editor is hidden when the current row is past the last row, for example after
         ' RemoveRow.
@@ -1083,16 +1083,16 @@ Public Class Grid
         ' This requires the grid to sit on a form, because ParentForm is read directly. The loop
         ' starts at FixedRowsCount, the first non-fixed row.
         Me.ParentForm.Cursor = Cursors.WaitCursor
-        Dim x As RowType
+        Dim r As RowType
         For y As Integer = FixedRowsCount To mRowsCount
-            x = CType(mRowsList(y), RowType)
+            r = CType(mRowsList(y), RowType)
             Select Case Me.mColsList(Col).ValueType
                 Case ColValueType.String
-                    x.NewCell(Col, New CellString(mDefaultStyle, Me), mColsList(Col).mValueFormat)
+                    r.NewCell(Col, New CellString(mDefaultStyle, Me), mColsList(Col).mValueFormat)
                 Case ColValueType.Numeric
-                    x.NewCell(Col, New CellNum(mDefaultStyle, Me), mColsList(Col).mValueFormat)
+                    r.NewCell(Col, New CellNum(mDefaultStyle, Me), mColsList(Col).mValueFormat)
                 Case ColValueType.Date
-                    x.NewCell(Col, New CellDate(mDefaultStyle, Me), mColsList(Col).mValueFormat)
+                    r.NewCell(Col, New CellDate(mDefaultStyle, Me), mColsList(Col).mValueFormat)
                 Case Else
             End Select
         Next
@@ -1341,9 +1341,9 @@ Public Class Grid
     Public ReadOnly Property GetMouseRow() As Integer
         Get
             ' This returns -1 when the mouse is outside the cells.
-            Dim x As CellInfoType = DetectClick(Me.PointToClient(MousePosition))
-            If x.InGrid Then
-                Return x.Pos.Y
+            Dim p As CellInfoType = DetectClick(Me.PointToClient(MousePosition))
+            If p.InGrid Then
+                Return p.Pos.Y
             Else
                 Return -1
             End If
@@ -1353,9 +1353,9 @@ Public Class Grid
     <System.ComponentModel.BrowsableAttribute(False)> _
     Public ReadOnly Property GetMouseCol() As Integer
         Get
-            Dim x As CellInfoType = DetectClick(Me.PointToClient(MousePosition))
-            If x.InGrid Then
-                Return x.Pos.X
+            Dim p As CellInfoType = DetectClick(Me.PointToClient(MousePosition))
+            If p.InGrid Then
+                Return p.Pos.X
             Else
                 Return -1
             End If
@@ -1649,27 +1649,27 @@ Public Class Grid
 
     Private Sub Grid_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         If mRowsList.Count = 0 Then Exit Sub
-        Dim tmp As Point = DetectResize(Me.PointToClient(MousePosition))
+        Dim edge As Point = DetectResize(Me.PointToClient(MousePosition))
         ' Column borders take precedence over row borders.
-        If tmp.X >= 0 And mResizableCells Then
+        If edge.X >= 0 And mResizableCells Then
             Me.Cursor = Cursors.SizeWE
             If e.Button.Equals(MouseButtons.Left) Then
-                mRef.Index = tmp.X
+                mRef.Index = edge.X
                 ' This stores the mouse X less the current width, and during the drag the width is
                 ' mouse X minus this offset. Width 50 with the mouse at 300 stores 250; moving to
                 ' 320 then gives 70.
-                mRef.Pos = MousePosition.X - mColsList(tmp.X).Width
+                mRef.Pos = MousePosition.X - mColsList(edge.X).Width
                 ' While the left button is held, mouse moves go to Grid_ResizeCol instead of this
                 ' handler. The editor is hidden because its position would be stale.
                 RemoveHandler MouseMove, AddressOf Grid_MouseMove
                 AddHandler MouseMove, AddressOf Grid_ResizeCol
                 TEdit.Visible = False
             End If
-        ElseIf tmp.Y >= 0 And mResizableCells Then
+        ElseIf edge.Y >= 0 And mResizableCells Then
             Me.Cursor = Cursors.SizeNS
             If e.Button.Equals(MouseButtons.Left) Then
-                mRef.Index = tmp.Y
-                mRef.Pos = MousePosition.Y - CType(mRowsList(tmp.Y), RowType).Height
+                mRef.Index = edge.Y
+                mRef.Pos = MousePosition.Y - CType(mRowsList(edge.Y), RowType).Height
                 RemoveHandler MouseMove, AddressOf Grid_MouseMove
                 AddHandler MouseMove, AddressOf Grid_ResizeRow
                 TEdit.Visible = False
@@ -1916,25 +1916,25 @@ Public Class Grid
 
 
     Private Function DetectClick(ByVal Souris As Point) As CellInfoType
-        Dim PosLine As Point
-        Dim PosCol As Point
+        Dim cellSize As Point
+        Dim cellPos As Point
         ' The margin is removed, then the visible rows and columns are walked from the scroll
         ' positions.
         Souris.X -= Border
         Souris.Y -= Border
         For y As Integer = VScrollBar.Value To mRowsCount
-            PosLine.Y = CType(mRowsList(y), RowType).Height
-            If PosCol.Y <= Souris.Y And Souris.Y < PosCol.Y + PosLine.Y Then  'y ligne trouvée
-                PosCol.X = 0
+            cellSize.Y = CType(mRowsList(y), RowType).Height
+            If cellPos.Y <= Souris.Y And Souris.Y < cellPos.Y + cellSize.Y Then  'y ligne trouvée
+                cellPos.X = 0
                 For x As Integer = HScrollBar.Value To mColsCount
-                    PosLine.X = mColsList(x).Width
-                    If PosCol.X < Souris.X And Souris.X <= PosCol.X + PosLine.X Then
+                    cellSize.X = mColsList(x).Width
+                    If cellPos.X < Souris.X And Souris.X <= cellPos.X + cellSize.X Then
                         Return IntercepteFixed(x, y)
                     End If
-                    PosCol.X += PosLine.X
+                    cellPos.X += cellSize.X
                 Next
             End If
-            PosCol.Y += PosLine.Y
+            cellPos.Y += cellSize.Y
         Next
         ' Outside the cells, InGrid is False and Pos is (0, 0).
         Return New CellInfoType(Nothing, Nothing, HeaderInfo.NotHeader, False)
@@ -1956,16 +1956,16 @@ Public Class Grid
 #End Region
 
     Private Sub Grid_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
-        Dim y As ScrollBar
+        Dim bar As ScrollBar
         If VScrollBar.Visible Then
-            y = VScrollBar
+            bar = VScrollBar
         Else
-            y = HScrollBar
+            bar = HScrollBar
         End If
         ' The wheel moves one row or column per notch, using the vertical bar when it is shown and
         ' the horizontal one otherwise.
-        If e.Delta > 0 And y.Value > y.Minimum Then y.Value -= 1
-        If e.Delta < 0 And y.Value < y.Maximum Then y.Value += 1
+        If e.Delta > 0 And bar.Value > bar.Minimum Then bar.Value -= 1
+        If e.Delta < 0 And bar.Value < bar.Maximum Then bar.Value += 1
         Me.Redraw()
     End Sub
 
